@@ -129,6 +129,7 @@ Public Class HillFiscal1
     End Sub
 
     Public WithEvents spFP600 As SerialPort
+    Private m_lSequence As Integer = 32
     Private oComands As New SortedList(Of Integer, FPCommands)
     Private serialBuffer As String = ""
     Public Function PrepareCommandFP600(sText As String) As String
@@ -299,7 +300,7 @@ Public Class HillFiscal1
         ElseIf s.Substring(5, 1) = 1 Then
             sError = "Datum i vreme nisu zadati"
         End If
-
+        Return sError
 
 
     End Function
