@@ -35,6 +35,7 @@ Public Class StandIn
     Public Sub Dispose() Implements IDisposable.Dispose
         socat.Kill()
         socat.WaitForExit()
+        File.Delete(Port)
     End Sub
 End Class
 
