@@ -12,6 +12,7 @@ Public Class Form2
     Dim sLabel As String = ""
 
     Private Sub Button1_Click(sender As Object, e As EventArgs) Handles Button1.Click
+        Button2.Enabled = False
         If ComboBox1.Text = "" Then
             MsgBox("Odaberite COM port!")
             Exit Sub
@@ -33,7 +34,7 @@ Public Class Form2
                 Exit Sub
             ElseIf vrac(1).sResponse.Split(",").Length <> 3 Then
                 Dim sErnisana As String = ""
-                If CDbl(vrac(1).sResponse.Split(",")(0)) = 1 Then
+                If Val(vrac(1).sResponse.Split(",")(0)) = 1 Then
                     sErnisana = vbNewLine & "Postoji nezatvoren isečak."
                 End If
 
@@ -96,6 +97,10 @@ Public Class Form2
                         End If
 
 
+                    Else
+                        MsgBox("Uredjaj nepoznat.")
+                        Label1.Text = ""
+                        Exit Sub
                     End If
                     Label1.Text = "uredjaj:" & oPrinter _
                     & ", lokacija 10.000, artikala " & broj _

@@ -85,6 +85,7 @@ Public Class HillFiscal1
     ''' </summary>
     Private Sub Dispose(disposing As Boolean)
         If Not Me.disposed Then : If disposing Then : comp.Dispose()
+                If spFP600 IsNot Nothing Then spFP600.Close()
             End If
             CloseHandle(handle)
             handle = IntPtr.Zero
@@ -166,7 +167,9 @@ Public Class HillFiscal1
         Next
 
 
-        ' Assigning a WithEvents field moves the Handles handler to the new port.
+        ' Assigning a WithEvents field moves the Handles handler to the new port. A port that the
+        ' constructor opened is closed first, so the new one can open the same COM port.
+        If spFP600 IsNot Nothing Then spFP600.Close()
         Me.spFP600 = New SerialPort
         With spFP600
             .PortName = Me.Port
@@ -209,7 +212,7 @@ Public Class HillFiscal1
             Next
             spFP600.Close()
         Catch ex As Exception
-
+            spFP600.Close()
         End Try
         ' Advances once per call, so every line in one batch uses the same sequence number; after
         ' 120 it wraps to 32.
@@ -341,11 +344,12 @@ Handles spFP600.DataReceived
 
                 status = System.Text.Encoding.Default.GetString(byteData)
                 ' Only the latest unterminated chunk is kept. A chunk ending in 03 is prefixed
-                ' with that chunk.
+                ' with that chunk, which is then cleared.
                 If Right(status, 1) <> Chr(3) Then
                     serialBuffer = status
                 Else
                     status = serialBuffer & status
+                    serialBuffer = ""
                 End If
 
                 Do While Right(status, 1) = Chr(3)

@@ -1,7 +1,8 @@
 ' Stand-in for System.IO.Ports.SerialPort on non-Windows builds: Mono's class never raises
 ' DataReceived and cannot open a pseudo-terminal. Only the members HillFiscal1 and Form2 call.
 ' Line settings are kept but not applied; the device path is opened as it is, a reader thread
-' polls it, buffers what arrives and raises DataReceived.
+' polls it, buffers what arrives and raises DataReceived. As on Windows, a port that is open is
+' refused to a second SerialPort until the first closes it.
 Imports System.IO.Ports
 Imports System.Threading
 Imports Mono.Unix
@@ -21,6 +22,7 @@ Public Class SerialPort
     Private reader As Thread
     Private received As New List(Of Byte)
     Private reading As Boolean
+    Private Shared ReadOnly held As New HashSet(Of String)
 
     Public Shared Function GetPortNames() As String()
         Return System.IO.Ports.SerialPort.GetPortNames()
@@ -33,12 +35,16 @@ Public Class SerialPort
     End Property
 
     Public Sub Open()
-        Dim fd As Integer = Syscall.open(PortName, OpenFlags.O_RDWR Or OpenFlags.O_NOCTTY)
-        If fd < 0 Then Throw New IO.IOException("Cannot open " & PortName & ": " & Stdlib.GetLastError().ToString)
-        stream = New UnixStream(fd, True)
+        SyncLock held
+            If held.Contains(PortName) Then Throw New UnauthorizedAccessException("Access to the port '" & PortName & "' is denied.")
+            Dim fd As Integer = Syscall.open(PortName, OpenFlags.O_RDWR Or OpenFlags.O_NOCTTY)
+            If fd < 0 Then Throw New IO.IOException("Cannot open " & PortName & ": " & Stdlib.GetLastError().ToString)
+            held.Add(PortName)
+            stream = New UnixStream(fd, True)
+        End SyncLock
         reading = True
         reader = New Thread(AddressOf ReadLoop) With {.IsBackground = True}
-        reader.Start(fd)
+        reader.Start(stream.Handle)
     End Sub
 
     ''' <summary>
@@ -51,6 +57,9 @@ Public Class SerialPort
         If Thread.CurrentThread IsNot reader Then reader.Join()
         stream.Close()
         stream = Nothing
+        SyncLock held
+            held.Remove(PortName)
+        End SyncLock
         SyncLock received
             received.Clear()
         End SyncLock

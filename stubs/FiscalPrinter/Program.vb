@@ -1,7 +1,7 @@
 ' Stand-in for the fiscal cash register, which this machine lacks: reads the program's frames on
 ' standard input and writes the replies on standard output (the script ../fiscal-printer puts it
 ' behind a pseudo-terminal). It keeps an article memory and a turnover and answers from them.
-' Usage: FiscalPrinter MODEL [--serial S] [--articles N] [--turnover T]
+' Usage: FiscalPrinter MODEL [--serial S] [--articles N] [--turnover T] [--state S] [--split C]
 '   MODEL: FP600, FP550, GP, DP35, DP25 or DP05.
 Imports System.Globalization
 Imports System.IO
@@ -17,6 +17,10 @@ Module Program
     Dim capacity As Integer
     Dim serial As String
     Dim turnover As Decimal
+    ' The reply to 76 (receipt state).
+    Dim state As String = "0,0,0"
+    ' The command whose replies are written in two parts, a second apart.
+    Dim splitCommand As Integer
     ' Article number to "tax letter,price,name".
     Dim articles As New SortedDictionary(Of Integer, String)
     ' The article that 107;F or 107;N returned last.
@@ -30,6 +34,8 @@ Module Program
             Select Case args(i)
                 Case "--serial" : serial = args(i + 1)
                 Case "--turnover" : turnover = Decimal.Parse(args(i + 1), CultureInfo.InvariantCulture)
+                Case "--state" : state = args(i + 1)
+                Case "--split" : splitCommand = CInt(args(i + 1))
                 Case "--articles"
                     For n As Integer = 1 To CInt(args(i + 1))
                         articles(n) = "А,1.00,Artikal " & n
@@ -47,7 +53,11 @@ Module Program
             frame.Add(CByte(b))
             If b = 3 AndAlso frame(0) = 1 Then
                 Dim reply() As Byte = Answer(frame.ToArray())
-                output.Write(reply, 0, reply.Length)
+                Dim half As Integer = If(frame.Count > 3 AndAlso frame(3) = splitCommand, reply.Length \ 2, reply.Length)
+                output.Write(reply, 0, half)
+                output.Flush()
+                If half < reply.Length Then Threading.Thread.Sleep(1000)
+                output.Write(reply, half, reply.Length - half)
                 output.Flush()
                 frame.Clear()
             End If
@@ -85,8 +95,8 @@ Module Program
 
     Function Execute(command As Integer, data As String) As String
         Select Case command
-            Case 76 ' receipt state: none open
-                Return "0,0,0"
+            Case 76 ' receipt state: none open, unless --state
+                Return state
             Case 90 ' diagnostics: the serial is field 4, at data position 32
                 Dim head As String = "1.00 " & model & "," & Date.Today.ToString("ddMMyy", CultureInfo.InvariantCulture) & ",0000,"
                 Return head & New String("0"c, 31 - head.Length) & "," & serial & ",00000001"

@@ -69,16 +69,27 @@ Public Class DeviceJobTests
 
     <Fact>
     Sub ConnectWithoutPortOrAnswerLeavesEraseDisabled()
-        OnUiThread(Sub()
-                       Using f As Form2 = OpenForm2()
-                           Dim ports = Child(Of ComboBox)(f, "ComboBox1")
-                           ports.SelectedIndex = -1
-                           Assert.Equal({"Odaberite COM port!"}, Answering(Sub() Child(Of Button)(f, "Button1").PerformClick()))
-                           ports.Items.Add("/nonexistent/port")
-                           ports.Text = "/nonexistent/port"
-                           Assert.Equal({"Uredjaj se ne javlja. Proverite kabl i uredjaj."}, Answering(Sub() Child(Of Button)(f, "Button1").PerformClick()))
-                           Assert.False(Child(Of Button)(f, "Button2").Enabled)
-                       End Using
-                   End Sub)
+        Using printer As New StandIn("GP"), other As New StandIn("GP", "--state P")
+            OnUiThread(Sub()
+                           Using f As Form2 = OpenForm2()
+                               Dim ports = Child(Of ComboBox)(f, "ComboBox1")
+                               ports.SelectedIndex = -1
+                               Assert.Equal({"Odaberite COM port!"}, Answering(Sub() Child(Of Button)(f, "Button1").PerformClick()))
+                               ports.Items.Add("/nonexistent/port")
+                               ports.Text = "/nonexistent/port"
+                               Assert.Equal({"Uredjaj se ne javlja. Proverite kabl i uredjaj."}, Answering(Sub() Child(Of Button)(f, "Button1").PerformClick()))
+                               Assert.False(Child(Of Button)(f, "Button2").Enabled)
+                               ' Identified on one port, then a port whose device answers the state
+                               ' query with other text: the erase is disabled again.
+                               ports.Items.AddRange({printer.Port, other.Port})
+                               ports.Text = printer.Port
+                               Answering(Sub() Child(Of Button)(f, "Button1").PerformClick())
+                               Assert.True(Child(Of Button)(f, "Button2").Enabled)
+                               ports.Text = other.Port
+                               Assert.Equal({"Uredjaj se ne javlja. Proverite kabl i uredjaj."}, Answering(Sub() Child(Of Button)(f, "Button1").PerformClick()))
+                               Assert.False(Child(Of Button)(f, "Button2").Enabled)
+                           End Using
+                       End Sub)
+        End Using
     End Sub
 End Class

@@ -11,7 +11,8 @@ Public Class HillFiscalTests
 
     <Fact>
     Sub UserCommandSendsABatchOnItsOwnPort()
-        Using printer As New StandIn("FP550", "--articles 3 --serial AB987654")
+        ' The first reply comes in two reads; the second, whole, must not be read with its part.
+        Using printer As New StandIn("FP550", "--articles 3 --serial AB987654 --split 107")
             Dim fiscal As New HillFiscal1 With {.Port = printer.Port, .BaudRate = "19200"}
             Dim replies = fiscal.UserCommandFP600("107;I" & vbLf & "90;")
             Assert.Equal("I,65023,3", replies(1).sResponse)
@@ -29,6 +30,18 @@ Public Class HillFiscalTests
                 Assert.False(fiscal.spFP600.IsOpen)
                 fiscal.Dispose()
             End Using
+        End Using
+    End Sub
+
+    <Fact>
+    Sub PortOpenedByTheConstructorIsReleasedForUserCommandAndByDispose()
+        Using printer As New StandIn("GP", "--articles 2")
+            Using fiscal As New HillFiscal1(eFiscalRegisterType.GP, "", printer.Port, "19200")
+                Assert.Equal("I,20000,2", fiscal.UserCommandFP600("107;I")(1).sResponse)
+            End Using
+            Dim held As New HillFiscal1(eFiscalRegisterType.GP, "", printer.Port, "19200")
+            held.Dispose()
+            Assert.Equal(2, printer.ArticleCount())
         End Using
     End Sub
 
