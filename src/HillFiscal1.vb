@@ -203,12 +203,12 @@ Public Class HillFiscal1
                 spFP600.Write(bSend, 0, bSend.Length)
 
                 ' Waits up to 15 s. The result is not checked, so the response becomes whatever
-                ' pvSendCommand holds at that point.
+                ' pvResponse holds at that point.
                 expectedEchoReceived.WaitOne(15000)
 
-                c.sResponse = pvSendCommand
+                c.sResponse = pvResponse
                 Console.WriteLine(c.sOriginalCommand & "/1")
-                pvSendCommand = ""
+                pvResponse = ""
             Next
             spFP600.Close()
         Catch ex As Exception
@@ -247,9 +247,9 @@ Public Class HillFiscal1
 
                 expectedEchoReceived.WaitOne(15000)
 
-                c.sResponse = pvSendCommand
+                c.sResponse = pvResponse
                 Console.WriteLine(c.sOriginalCommand)
-                pvSendCommand = ""
+                pvResponse = ""
             Next
         Catch ex As Exception
 
@@ -273,7 +273,7 @@ Public Class HillFiscal1
         Next i
         Return sText
     End Function
-    Dim pvSendCommand As String
+    Dim pvResponse As String
     Public Function RetStatus(b() As Byte) As String
         Dim s As String = ""
 
@@ -370,7 +370,7 @@ Handles spFP600.DataReceived
                                 ' The data starts after the four header bytes. With 04 at position
                                 ' 20 this takes characters 5 to 19; without it, a length byte of
                                 ' 42 gives characters 5 to 10.
-                                pvSendCommand = pvTranscodeFP600(Mid$(status, 5, lGroup2 - 4), False)
+                                pvResponse = pvTranscodeFP600(Mid$(status, 5, lGroup2 - 4), False)
                                 expectedEchoReceived.Set()
                             End If
                         End If
@@ -442,7 +442,7 @@ Handles spFP600.DataReceived
 
 
                                     End If
-                                    pvSendCommand = pvTranscodeFP600(Mid$(status, 5, lGroup2 - 4), False)
+                                    pvResponse = pvTranscodeFP600(Mid$(status, 5, lGroup2 - 4), False)
                                     Console.WriteLine("endlokovao" & (Date.Now - Date.MinValue).TotalMilliseconds)
                                     expectedEchoReceived.Set()
                                 End If
