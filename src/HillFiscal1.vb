@@ -157,12 +157,12 @@ Public Class HillFiscal1
         ' Each LF-separated line must be "command;data" with a numeric command. A line without
         ' ';', or an empty line from a trailing LF, throws before anything is sent. With CRLF text
         ' the CR stays at the end of the data.
-        For i = 0 To freeText.Split(Chr(&HA)).Length - 1
-            s = freeText.Split(Chr(&HA))(i)
+        For i = 0 To freeText.Split(vbLf).Length - 1
+            s = freeText.Split(vbLf)(i)
             ' Frame is 01, length, sequence, command, data, 05. The length byte is the data length
             ' plus 36, so "45;Hello" gets Chr(41).
             sLine = Chr(1) & Chr(Len(s.Substring(s.Split(";"c)(0).Length + 1)) + 6 + 30) & Chr(m_lSequence) & Chr(CInt(s.Split(";"c)(0))) & s.Substring(s.Split(";"c)(0).Length + 1) & Chr(5)
-            oComands.Add(oComands.Count + 1, New FPCommands(0, freeText.Split(Chr(&HA))(i), PrepareCommandFP600(sLine), "0,0"))
+            oComands.Add(oComands.Count + 1, New FPCommands(0, freeText.Split(vbLf)(i), PrepareCommandFP600(sLine), "0,0"))
 
         Next
 
@@ -227,10 +227,10 @@ Public Class HillFiscal1
         Dim s As String = ""
         Dim sLine As String = s
         oComands.Clear()
-        For i = 0 To freeText.Split(Chr(&HA)).Length - 1
-            s = freeText.Split(Chr(&HA))(i)
+        For i = 0 To freeText.Split(vbLf).Length - 1
+            s = freeText.Split(vbLf)(i)
             sLine = Chr(1) & Chr(Len(s.Substring(s.Split(";"c)(0).Length + 1)) + 6 + 30) & Chr(m_lSequence) & Chr(CInt(s.Split(";"c)(0))) & s.Substring(s.Split(";"c)(0).Length + 1) & Chr(5)
-            oComands.Add(oComands.Count + 1, New FPCommands(0, freeText.Split(Chr(&HA))(i), PrepareCommandFP600(sLine), "0,0"))
+            oComands.Add(oComands.Count + 1, New FPCommands(0, freeText.Split(vbLf)(i), PrepareCommandFP600(sLine), "0,0"))
         Next
 
         serialBuffer = ""
