@@ -27,7 +27,7 @@ Public Class Form2
                 Label1.Text = ""
 
                 Exit Sub
-            ElseIf vrac(1).sResponse.ToString = "" Then
+            ElseIf vrac(1).sResponse = "" Then
                 MsgBox("Uredjaj se ne javlja. Proverite kabl i uredjaj.", MsgBoxStyle.Critical)
                 Label1.Text = ""
 
@@ -48,8 +48,6 @@ Public Class Form2
             End If
 
 
-            Dim iUkupno As String = ""
-
             vrac = fiscal.UserCommandFP600("107;I")
             If vrac(1).sResponse.Split(",").Length = 3 Then
                 Dim broj As String = ""
@@ -63,15 +61,15 @@ Public Class Form2
                 Dim iLoc As String = vrac(1).sResponse.Split(",")(1)
                 ' The capacity field is compared as text and decides the model stored in oPrinter,
                 ' which the erase relies on.
-                If iLoc = CStr(81000) Then
+                If iLoc = "81000" Then
                     Label1.Text = "uredjaj:FP600, lokacija 81.000, artikala " & broj
                     Label1.Tag = 81000
                     oPrinter = "FP600"
-                ElseIf iLoc = CStr(65023) Then
+                ElseIf iLoc = "65023" Then
                     Label1.Text = "uredjaj:FP550, lokacija 65.023, artikala " & broj
                     Label1.Tag = 65023
                     oPrinter = "FP550"
-                ElseIf iLoc = CStr(10000) Then
+                ElseIf iLoc = "10000" Then
                     vrac = fiscal.UserCommandFP600("90;")
                     If vrac(1).sResponse.Split(",").Length = 6 Then
                         Dim sNaziv = vrac(1).sResponse.Split(",")(4).Substring(0, 2)
@@ -106,7 +104,7 @@ Public Class Form2
                     & ", lokacija 10.000, artikala " & broj _
                     & vbNewLine & "IBFM " & vrac(1).sResponse.Split(",")(4)
                     Label1.Tag = 10000
-                ElseIf iLoc = CStr(20000) Then
+                ElseIf iLoc = "20000" Then
                     Label1.Text = "uredjaj:GP, lokacija 20.000, artikala " & broj
                     Label1.Tag = 20000
                     oPrinter = "GP"
